@@ -37,6 +37,8 @@ Public Class CashlogyProtocol
     Public Property AmountCharged As Decimal = 0D
 
     Private Const K_BufferSize As Integer = 1024
+    ' Seconds to wait for the reply to a cancel, which no cancel request can end.
+    Private Const K_CancelReplyTimeout As Integer = 10
 
     Private _AbortingTransaction As Boolean = False
 
@@ -284,18 +286,25 @@ Public Class CashlogyProtocol
 
         RaiseEvent Progress(CommonEnumsAndConstants.enumLogType.Warning, "Request Sent! Waiting for reply!")
 
-        ' Polls every 200 ms. The wait ends only when data arrives, or on a cancel request for any
-        ' command other than "#!#".
+        ' Polls every 200 ms. The wait ends when data arrives, when the connection drops, on a cancel
+        ' request for any command other than "#!#", or for "#!#" after K_CancelReplyTimeout seconds.
+        Dim dtCancelDeadline As DateTime = DateTime.Now.AddSeconds(K_CancelReplyTimeout)
         Do While oStream.DataAvailable = False 'wait for a reply...
             ' Holding Left Ctrl and Shift together counts as a manual cancel, the same as
             ' AbortTransaction.
             If (VirtualKey.KeyState(VirtualKey.enumVKey.VK_LCONTROL) AndAlso VirtualKey.KeyState(VirtualKey.enumVKey.VK_SHIFT)) OrElse _AbortingTransaction Then
-                ' The cancel command is never interrupted. The abort flag stays set after
+                ' A cancel request never interrupts the cancel command. The abort flag stays set after
                 ' AbortTransaction, and CancelTransaction must still be able to send "#!#".
                 If Not strRequest.Equals("#!#", StringComparison.InvariantCultureIgnoreCase) Then
                     'cancel operation
                     Throw New myAppException("User cancelled the transaction manually!")
                 End If
+            End If
+            If Not IsConnected() Then
+                Throw New myAppException("TCP Client Disconnected!")
+            End If
+            If strRequest.Equals("#!#", StringComparison.InvariantCultureIgnoreCase) AndAlso DateTime.Now > dtCancelDeadline Then
+                Throw New myAppException("No reply to the cancel command!")
             End If
             Threading.Thread.Sleep(200)
         Loop
@@ -311,6 +320,9 @@ Public Class CashlogyProtocol
 
                 If Not IsConnected() Then
                     Throw New myAppException("TCP Client Disconnected!")
+                End If
+                If strRequest.Equals("#!#", StringComparison.InvariantCultureIgnoreCase) AndAlso DateTime.Now > dtCancelDeadline Then
+                    Throw New myAppException("No reply to the cancel command!")
                 End If
 
                 If oStream.DataAvailable Then

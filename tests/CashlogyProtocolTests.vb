@@ -128,6 +128,25 @@ Public Class CashlogyProtocolTests
         End Using
     End Sub
 
+    ''' <summary>
+    ''' The machine drops the connection, stays silent, or stops halfway through its reply to the
+    ''' cancel that follows an invalid reply: the call still ends.
+    ''' </summary>
+    <Theory>
+    <InlineData("#0#", "#0#")>
+    <InlineData("#0#", "#0#", Nothing)>
+    <InlineData("#0#", "#0#", "#0", Nothing)>
+    Public Sub CancelNotAnswered_TheCallStillFails(ParamArray replies As String())
+        Using peer As New ScriptedPeer(replies)
+            Dim sale As CashlogyProtocol = Plugin(peer)
+            Dim authorisation As Task(Of Boolean) = Task.Run(Function() sale.GetAuthorisation(False))
+            Assert.True(authorisation.Wait(15000))
+            Assert.False(authorisation.Result)
+            Assert.Equal("Error: Invalid Reply: #0#", sale.UserWarnings)
+            Assert.Equal({"#?#", SaleCommand, "#!#"}, peer.Commands)
+        End Using
+    End Sub
+
     <Fact>
     Public Sub MachineNotReachable_IsReportedToTheHost()
         Dim peer As New ScriptedPeer()

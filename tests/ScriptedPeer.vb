@@ -5,7 +5,7 @@ Imports System.Text
 
 ''' <summary>
 ''' A TCP peer on 127.0.0.1 that records each command and answers it with the next scripted reply;
-''' a reply of Nothing is held back.
+''' a reply of Nothing is held back, and a command past the script's end drops the connection.
 ''' </summary>
 Friend Class ScriptedPeer
     Implements IDisposable
@@ -34,7 +34,8 @@ Friend Class ScriptedPeer
                 Dim count As Integer = stream.Read(buffer, 0, buffer.Length)
                 Do While count > 0
                     oCommands.Enqueue(Encoding.UTF8.GetString(buffer, 0, count))
-                    Dim reply As String = If(replies.Count > 0, replies.Dequeue(), Nothing)
+                    If replies.Count = 0 Then Exit Do
+                    Dim reply As String = replies.Dequeue()
                     If reply IsNot Nothing Then stream.Write(Encoding.UTF8.GetBytes(reply))
                     count = stream.Read(buffer, 0, buffer.Length)
                 Loop
