@@ -288,7 +288,7 @@ Public Class CashlogyProtocol
 
         ' Polls every 200 ms. The wait ends when data arrives, when the connection drops, on a cancel
         ' request for any command other than "#!#", or for "#!#" after K_CancelReplyTimeout seconds.
-        Dim dtCancelDeadline As DateTime = DateTime.Now.AddSeconds(K_CancelReplyTimeout)
+        Dim dtCancelDeadline As DateTime = If(strRequest.Equals("#!#", StringComparison.InvariantCultureIgnoreCase), DateTime.Now.AddSeconds(K_CancelReplyTimeout), DateTime.MaxValue)
         Do While oStream.DataAvailable = False 'wait for a reply...
             ' Holding Left Ctrl and Shift together counts as a manual cancel, the same as
             ' AbortTransaction.
@@ -303,7 +303,7 @@ Public Class CashlogyProtocol
             If Not IsConnected() Then
                 Throw New myAppException("TCP Client Disconnected!")
             End If
-            If strRequest.Equals("#!#", StringComparison.InvariantCultureIgnoreCase) AndAlso DateTime.Now > dtCancelDeadline Then
+            If DateTime.Now > dtCancelDeadline Then
                 Throw New myAppException("No reply to the cancel command!")
             End If
             Threading.Thread.Sleep(200)
@@ -321,7 +321,7 @@ Public Class CashlogyProtocol
                 If Not IsConnected() Then
                     Throw New myAppException("TCP Client Disconnected!")
                 End If
-                If strRequest.Equals("#!#", StringComparison.InvariantCultureIgnoreCase) AndAlso DateTime.Now > dtCancelDeadline Then
+                If DateTime.Now > dtCancelDeadline Then
                     Throw New myAppException("No reply to the cancel command!")
                 End If
 
