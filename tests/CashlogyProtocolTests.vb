@@ -115,34 +115,24 @@ Public Class CashlogyProtocolTests
         End Using
     End Sub
 
-    <Theory>
-    <InlineData("#0#", "Error: Invalid Reply: #0#")>
-    <InlineData("#ER:GENERIC#0#0#0#0#", "Error in Cashlogy connection.")>
-    <InlineData("#G05#0#0#0#0#", "Error: G05")>
-    Public Sub FailedReply_FailsAndCancels(reply As String, message As String)
-        Using peer As New ScriptedPeer("#0#", reply, "#0#")
-            Dim sale As CashlogyProtocol = Plugin(peer)
-            Assert.False(sale.GetAuthorisation(False))
-            Assert.Equal(message, sale.UserWarnings)
-            Assert.Equal({"#?#", SaleCommand, "#!#"}, peer.Commands)
-        End Using
-    End Sub
-
     ''' <summary>
-    ''' The machine drops the connection, stays silent, or stops halfway through its reply to the
-    ''' cancel that follows an invalid reply: the call still ends.
+    ''' A failed reply, then the cancel, which the machine answers, or drops the connection on, stays
+    ''' silent on, or stops halfway through answering: the call still ends.
     ''' </summary>
     <Theory>
-    <InlineData("#0#", "#0#")>
-    <InlineData("#0#", "#0#", Nothing)>
-    <InlineData("#0#", "#0#", "#0", Nothing)>
-    Public Sub CancelNotAnswered_TheCallStillFails(ParamArray replies As String())
+    <InlineData("Error: Invalid Reply: #0#", "#0#", "#0#", "#0#")>
+    <InlineData("Error in Cashlogy connection.", "#0#", "#ER:GENERIC#0#0#0#0#", "#0#")>
+    <InlineData("Error: G05", "#0#", "#G05#0#0#0#0#", "#0#")>
+    <InlineData("Error: Invalid Reply: #0#", "#0#", "#0#")>
+    <InlineData("Error: Invalid Reply: #0#", "#0#", "#0#", Nothing)>
+    <InlineData("Error: Invalid Reply: #0#", "#0#", "#0#", "#0", Nothing)>
+    Public Sub FailedReply_FailsAndCancels(message As String, ParamArray replies As String())
         Using peer As New ScriptedPeer(replies)
             Dim sale As CashlogyProtocol = Plugin(peer)
             Dim authorisation As Task(Of Boolean) = Task.Run(Function() sale.GetAuthorisation(False))
             Assert.True(authorisation.Wait(15000))
             Assert.False(authorisation.Result)
-            Assert.Equal("Error: Invalid Reply: #0#", sale.UserWarnings)
+            Assert.Equal(message, sale.UserWarnings)
             Assert.Equal({"#?#", SaleCommand, "#!#"}, peer.Commands)
         End Using
     End Sub
