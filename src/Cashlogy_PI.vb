@@ -133,7 +133,7 @@ Public Class CashlogyProtocol
             End If
 
 
-            Dim strStatus As String = regMain.Groups("Status").Value.ToString
+            Dim strStatus As String = regMain.Groups("Status").Value
             ' Status "0" and any WR or ER status are accepted and their amounts kept. Any other
             ' status throws. An empty or non-numeric amount group makes CDec throw, so the
             ' transaction is cancelled.
@@ -142,9 +142,9 @@ Public Class CashlogyProtocol
                     ' For a refund both amounts are negated, and AmntAdded goes to AmountInserted.
                     ' Example: AmntDispensed 500 and AmntAdded 0 give AmountInserted 0,
                     ' AmountReturned -5.00 and AmountReceived 5.00.
-                    AmountInserted = CDec(regMain.Groups("AmntAdded").Value.ToString) / 100 * -1
+                    AmountInserted = CDec(regMain.Groups("AmntAdded").Value) / 100 * -1
                     Trace.WriteLine($"Dispensed: {AmountInserted:F2}", "Cashlogy")
-                    AmountReturned = CDec(regMain.Groups("AmntDispensed").Value.ToString) / 100 * -1
+                    AmountReturned = CDec(regMain.Groups("AmntDispensed").Value) / 100 * -1
                     Trace.WriteLine($"Added: {AmountReturned:F2}", "Cashlogy")
                     Trace.WriteLine($"Returned: {AmountReceived:F2}", "Cashlogy")
                 Else
@@ -152,7 +152,7 @@ Public Class CashlogyProtocol
                     ' AmountReturned 7.66 and AmountReceived 12.34.
                     AmountInserted = CDec(regMain.Groups("AmntCharged").Value) / 100 'convert from cents to euros
                     Trace.WriteLine($"Inserted: {AmountInserted:F2}", "Cashlogy")
-                    AmountReturned = CDec(regMain.Groups("AmntReturned").Value.ToString) / 100 'convert from cents to euros
+                    AmountReturned = CDec(regMain.Groups("AmntReturned").Value) / 100 'convert from cents to euros
                     Trace.WriteLine($"Returned: {AmountReturned:F2}", "Cashlogy")
                     Trace.WriteLine($"Received: {AmountReceived:F2}", "Cashlogy")
                 End If
