@@ -300,12 +300,7 @@ Public Class CashlogyProtocol
                     Throw New myAppException("User cancelled the transaction manually!")
                 End If
             End If
-            If Not IsConnected() Then
-                Throw New myAppException("TCP Client Disconnected!")
-            End If
-            If DateTime.Now > dtCancelDeadline Then
-                Throw New myAppException("No reply to the cancel command!")
-            End If
+            ThrowIfWaitIsOver(dtCancelDeadline)
             Threading.Thread.Sleep(200)
         Loop
 
@@ -318,12 +313,7 @@ Public Class CashlogyProtocol
                     End If
                 End If
 
-                If Not IsConnected() Then
-                    Throw New myAppException("TCP Client Disconnected!")
-                End If
-                If DateTime.Now > dtCancelDeadline Then
-                    Throw New myAppException("No reply to the cancel command!")
-                End If
+                ThrowIfWaitIsOver(dtCancelDeadline)
 
                 If oStream.DataAvailable Then
                     Dim myReadBuffer(K_BufferSize) As Byte
@@ -338,6 +328,17 @@ Public Class CashlogyProtocol
 
         Return strReply
     End Function
+    ''' <summary>
+    ''' Ends the wait for a reply when the connection has dropped, or past the cancel's deadline.
+    ''' </summary>
+    Private Sub ThrowIfWaitIsOver(dtCancelDeadline As DateTime)
+        If Not IsConnected() Then
+            Throw New myAppException("TCP Client Disconnected!")
+        End If
+        If DateTime.Now > dtCancelDeadline Then
+            Throw New myAppException("No reply to the cancel command!")
+        End If
+    End Sub
     Private Function IsConnected() As Boolean
         If oClient.Connected Then
             ' A socket that polls readable but has no bytes available means the peer has closed
